@@ -92,7 +92,7 @@ Class sqlite
             Return retResult
         Catch ex As Exception
             MessageBox.Show(ex.ToString)
-            Return 0
+            Return -1
         End Try
     End Function
     Public Function updateQuery(ByVal conn As SQLiteConnection, Optional query As String = Nothing) As Integer
@@ -104,9 +104,8 @@ Class sqlite
             cmd.Dispose()
             Return retResult
         Catch ex As Exception
-            ' After a caught error there is no Return, so the function yields 0, the Integer
-            ' default.
             MessageBox.Show("Request : " + ex.ToString)
+            Return -1
         End Try
     End Function
     Public Sub CreateTable(ByVal conn As SQLiteConnection, Optional query As String = Nothing)
@@ -169,7 +168,7 @@ Class sqlite
             cmd.CommandText = queryString
             Return cmd.ExecuteNonQuery
         Catch ex As Exception
-            Return 0
+            Return -1
         End Try
     End Function
 

@@ -47,7 +47,8 @@ Public Class SqliteTests
         db.CreateTable(conn)
         Assert.Equal(2, db.InsertData("INSERT INTO userLogins (userID) VALUES ('u1'), ('u2')", conn))
         Assert.Equal(1, db.InsertData("INSERT INTO userLogins (userID) VALUES ('u3')"))
-        Assert.Equal(0, db.InsertData("INSERT INTO noSuchTable VALUES (1)"))
+        Assert.Equal(0, db.InsertData("INSERT INTO userLogins SELECT * FROM userLogins WHERE 0"))
+        Assert.Equal(-1, db.InsertData("INSERT INTO noSuchTable VALUES (1)"))
 
         Assert.Equal({"u1", "u2", "u3"}, Column(db.SelectData("SELECT userID FROM userLogins ORDER BY userID", conn)))
         Assert.Null(db.SelectData("SELECT * FROM noSuchTable", conn))
