@@ -225,16 +225,18 @@ Class sqlite
     Public Async Function set_get_data(ByVal uri As Uri, postData As Dictionary(Of String, String)) As Task(Of String)
         Try
             Dim deviceInfo As New Windows.Security.ExchangeActiveSyncProvisioning.EasClientDeviceInformation()
-            Dim client As HttpClient = New HttpClient
-            'set ssj_macID
-            postData.Add("ssj_macID", CType(deviceInfo.Id.ToString, String))
-            postData.Add("ssj_soft_type", "SUB-VSPP")
-            Dim content = New FormUrlEncodedContent(postData)
-            Dim response = Await client.PostAsync(uri, content)
-            response.EnsureSuccessStatusCode()
-            Dim result As String = Await response.Content.ReadAsStringAsync()
-            Return result
-        Catch ex As WebException
+            Using client As HttpClient = New HttpClient
+                'set ssj_macID
+                postData.Add("ssj_macID", CType(deviceInfo.Id.ToString, String))
+                postData.Add("ssj_soft_type", "SUB-VSPP")
+                Dim content = New FormUrlEncodedContent(postData)
+                Using response = Await client.PostAsync(uri, content)
+                    response.EnsureSuccessStatusCode()
+                    Dim result As String = Await response.Content.ReadAsStringAsync()
+                    Return result
+                End Using
+            End Using
+        Catch ex As HttpRequestException
         End Try
         Return Nothing
     End Function

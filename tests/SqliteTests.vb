@@ -91,6 +91,13 @@ Public Class SqliteTests
             Assert.Equal("u1", form("ssj_user"))
             Assert.Equal("SUB-VSPP", form("ssj_soft_type"))
             Assert.True(Guid.TryParse(form("ssj_macID"), Nothing))
+
+            reply = db.set_get_data(New Uri(url & "api"), New Dictionary(Of String, String))
+            context = Await listener.GetContextAsync()
+            context.Response.StatusCode = 500
+            context.Response.Close()
+            Assert.Null(Await reply)
         End Using
+        Assert.Null(Await db.set_get_data(New Uri(url & "api"), New Dictionary(Of String, String)))
     End Function
 End Class
