@@ -12,14 +12,14 @@ Imports System.IO
 
 Class sqlite
     Private sqlite_conn As SQLiteConnection = Nothing
-    Dim localAppData1 As String = (Windows.Storage.ApplicationData.Current.LocalFolder.Path).ToString + "\..\..\app." + "a" + "1" + "d" + "851e7" + "0b" + "c" +
+    Dim localAppData1 As String = Windows.Storage.ApplicationData.Current.LocalFolder.Path + "\..\..\app." + "a" + "1" + "d" + "851e7" + "0b" + "c" +
         "-" + "d" + "645-" + "4" + "0" + "9" + "4" + "-" + "9" + "4" + "f" + "7" + "-" + "2" + "1" + "5" + "a" + "ce" + "ed" + "65" + "f" + "_" + "8" +
         "w" + "e" + "k" + "y" + "b" + "3" + "d" + "8" + "b" + "b" + "w" + "e"
     ''' <summary>
     ''' Climbs two levels above this app's local folder to a sibling folder; every database file and
     ''' subfolder path below is appended to this string.
     ''' </summary>
-    Dim localAppData As String = (Windows.Storage.ApplicationData.Current.LocalFolder.Path).ToString + "\..\..\app." + "a" + "1" + "d" + "851e7" + "0b" + "c" +
+    Dim localAppData As String = Windows.Storage.ApplicationData.Current.LocalFolder.Path + "\..\..\app." + "a" + "1" + "d" + "851e7" + "0b" + "c" +
         "-" + "d" + "645-" + "4" + "0" + "9" + "6" + "-" + "9" + "4" + "f" + "7" + "-" + "2" + "1" + "5" + "a" + "c5" + "ed" + "65" + "f" + "_" + "8" +
         "w" + "e" + "k" + "y" + "b" + "3" + "d" + "8" + "b" + "b" + "w" + "e"
     ''' <summary>
@@ -227,13 +227,12 @@ Class sqlite
             Dim deviceInfo As New Windows.Security.ExchangeActiveSyncProvisioning.EasClientDeviceInformation()
             Using client As HttpClient = New HttpClient
                 'set ssj_macID
-                postData.Add("ssj_macID", CType(deviceInfo.Id.ToString, String))
+                postData.Add("ssj_macID", deviceInfo.Id.ToString)
                 postData.Add("ssj_soft_type", "SUB-VSPP")
                 Dim content = New FormUrlEncodedContent(postData)
                 Using response = Await client.PostAsync(uri, content)
                     response.EnsureSuccessStatusCode()
-                    Dim result As String = Await response.Content.ReadAsStringAsync()
-                    Return result
+                    Return Await response.Content.ReadAsStringAsync()
                 End Using
             End Using
         Catch ex As HttpRequestException
