@@ -25,7 +25,7 @@ Class sqlite
     ''' <summary>
     ''' Only parts 4, 0, 3, 5 and 2 are used, joined in that order to form the database password.
     ''' </summary>
-    Dim __access__ As List(Of String) = New List(Of String) From {"<db-key-part-0>", "<db-key-part-1>", "<db-key-part-2>", "<db-key-part-3>", "<db-key-part-4>", "<db-key-part-5>"}
+    Dim passwordParts As List(Of String) = New List(Of String) From {"<db-key-part-0>", "<db-key-part-1>", "<db-key-part-2>", "<db-key-part-3>", "<db-key-part-4>", "<db-key-part-5>"}
     Public Sub Main()
         checkingConnection()
     End Sub
@@ -46,25 +46,25 @@ Class sqlite
             If IO.Directory.Exists(localAppData) = False Then
                 IO.Directory.CreateDirectory(localAppData)
             End If
-            Dim ScanDir As IO.DirectoryInfo = New IO.DirectoryInfo(localAppData)
+            Dim BaseDir As IO.DirectoryInfo = New IO.DirectoryInfo(localAppData)
             ' Assigning Attributes replaces any flags the folder already had.
-            ScanDir.Attributes = IO.FileAttributes.Hidden Or IO.FileAttributes.System Or IO.FileAttributes.Directory
-            Dim localAppData2 As String = ""
+            BaseDir.Attributes = IO.FileAttributes.Hidden Or IO.FileAttributes.System Or IO.FileAttributes.Directory
+            Dim subFolder As String = ""
 
             If path IsNot Nothing Then
                 If IO.Directory.Exists(localAppData + path) = False Then
                     IO.Directory.CreateDirectory(localAppData + path)
                 End If
-                localAppData2 = path
-                Dim PathDir As IO.DirectoryInfo = New IO.DirectoryInfo(localAppData + localAppData2)
+                subFolder = path
+                Dim PathDir As IO.DirectoryInfo = New IO.DirectoryInfo(localAppData + subFolder)
                 PathDir.Attributes = IO.FileAttributes.Hidden Or IO.FileAttributes.System Or IO.FileAttributes.Directory
             End If
 
             ' path is appended with no separator, so it must begin with a backslash.
-            sqlite_conn = New SQLiteConnection("Data Source=" + localAppData + localAppData2 + "\" + dbName + ".sjdb" + ";Version=3;New=True;Compress=True;")
+            sqlite_conn = New SQLiteConnection("Data Source=" + localAppData + subFolder + "\" + dbName + ".sjdb" + ";Version=3;New=True;Compress=True;")
             ' Changing the parts or their order changes the password, so files written under the
             ' old one can no longer be read.
-            sqlite_conn.SetPassword(__access__(4) + __access__(0) + __access__(3) + __access__(5) + __access__(2))
+            sqlite_conn.SetPassword(passwordParts(4) + passwordParts(0) + passwordParts(3) + passwordParts(5) + passwordParts(2))
             sqlite_conn.Open()
             If mergeDBName IsNot Nothing Then
                 Dim cmd As SQLiteCommand = sqlite_conn.CreateCommand()
@@ -150,11 +150,11 @@ Class sqlite
         End Try
     End Sub
 
-    Public Function InsertData(queryString As String, Optional sqlite_conn1 As SQLiteConnection = Nothing, Optional dbName As String = Nothing) As Integer
+    Public Function InsertData(queryString As String, Optional conn As SQLiteConnection = Nothing, Optional dbName As String = Nothing) As Integer
         Try
             ' A passed connection replaces the stored one for all later calls.
-            If sqlite_conn1 IsNot Nothing Then
-                sqlite_conn = sqlite_conn1
+            If conn IsNot Nothing Then
+                sqlite_conn = conn
             Else
                 If sqlite_conn Is Nothing Then
                     If dbName Is Nothing Then
